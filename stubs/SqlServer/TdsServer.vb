@@ -298,10 +298,8 @@ Public Class TdsServer
     End Sub
 
     Private Shared Sub WriteValue(w As BinaryWriter, kind As Type, scale As Byte, value As Object)
-        Dim isText As Boolean = Not {GetType(Integer), GetType(Long), GetType(Boolean), GetType(Decimal), GetType(Double), GetType(DateTime)}.Contains(kind)
-
         If value Is Nothing Then
-            If isText Then w.Write(ULong.MaxValue) Else w.Write(CByte(0))
+            If kind Is GetType(String) Then w.Write(ULong.MaxValue) Else w.Write(CByte(0))
         ElseIf kind Is GetType(Integer) Then
             w.Write(CByte(4))
             w.Write(CInt(value))
