@@ -35,7 +35,9 @@ Public Class JobTests
         Dim u As New Updater()
         Dim args As String() = {"--database=" & type, "--versione=5.0", "--connectionString=" & Updater.ConnectionString(catalog)}
 
+        Dim before As DateTime = DateTime.Now.AddSeconds(-0.5)
         Assert.Equal(0, u.Run(args))
+        Dim after As DateTime = DateTime.Now.AddSeconds(0.5)
 
         Dim names As List(Of String) = Updater.Indexes(catalog).Select(Function(i) i.Name).ToList()
         For Each name As String In {"TabDocumenti_Dettaglio_Documento", "ARTICOLI_CLIENTE_Articolo", "TabListiniPrezzi_Articolo",
@@ -47,14 +49,16 @@ Public Class JobTests
         Dim detail As Index = Updater.Indexes(catalog).Single(Function(i) i.Name = "IX_" & type & "_Dettaglio_UltimoPrezzoCliente")
         Assert.Equal(type = "BM", detail.IncludedColumns.Contains("Sconto4"))
 
-        Dim rows As List(Of Object()) = Updater.Rows(catalog, "SELECT CodiceUpdate, Esito, VersioneProgramma, NomeUtente, NomeComputer, DataFine FROM dbo.DbSchemaUpdates")
+        Dim rows As List(Of Object()) = Updater.Rows(catalog, "SELECT CodiceUpdate, Esito, VersioneProgramma, NomeUtente, NomeComputer, DataInizio, DataFine FROM dbo.DbSchemaUpdates")
         Dim prefix As String = If(type = "BM", "2026_06_09_001_BMDatabase_Indici_v3", "2026_06_09_001_AMDatabase_Indici_v2")
         Assert.Equal({prefix, "2026_07_21_001_" & type & "Database_StatisticheArticoli_Indici_v1", "2026_07_06_001_" & type & "_Indici_ElencoArtPerCliente_Codice"},
                      rows.Select(Function(r) CStr(r(0))))
         For Each row As Object() In rows
             Assert.Equal(New Object() {True, "5.0", "sa"}, row.Skip(1).Take(3))
             Assert.False(String.IsNullOrEmpty(CStr(row(4))))
-            Assert.NotNull(row(5))
+            ' DataInizio and DataFine hold the run's own time, rounded to the second by datetime2(0), in order.
+            Assert.InRange(CDate(row(5)), before, after)
+            Assert.InRange(CDate(row(6)), CDate(row(5)), after)
         Next
 
         ' A second run applies nothing again and adds no row.

@@ -189,7 +189,7 @@ Public Class SqlType
                 If Name = "date" Then Return moment.Date
                 If Name = "datetime2" Then
                     Dim unit As Long = CLng(Math.Pow(10, 7 - Scale))
-                    Return New DateTime((moment.Ticks + unit \ 2) \ unit * unit)
+                    Return New DateTime(((moment.Ticks + unit \ 2) \ unit) * unit)
                 End If
                 Return moment
             Case Else
