@@ -532,13 +532,11 @@ Friend Class BatchRunner
             Dim key As String = parameters.Keys.FirstOrDefault(Function(k) k.Equals(name, StringComparison.OrdinalIgnoreCase))
             If key Is Nothing Then Throw New SqlError(137, 15, "Must declare the scalar variable """ & name & """.")
             Return parameters(key)
-        ElseIf TypeOf expression Is ColumnReferenceExpression AndAlso row IsNot Nothing Then
+        ElseIf TypeOf expression Is ColumnReferenceExpression Then
             Dim name As String = ColumnName(DirectCast(expression, ColumnReferenceExpression))
-            Dim position As Integer = row.Names.FindIndex(Function(n) n.Equals(name, StringComparison.OrdinalIgnoreCase))
+            Dim position As Integer = If(row Is Nothing, -1, row.Names.FindIndex(Function(n) n.Equals(name, StringComparison.OrdinalIgnoreCase)))
             If position < 0 Then Throw New SqlError(207, 16, "Invalid column name '" & name & "'.")
             Return row.Values(position)
-        ElseIf TypeOf expression Is ColumnReferenceExpression Then
-            Throw New SqlError(207, 16, "Invalid column name '" & ColumnName(DirectCast(expression, ColumnReferenceExpression)) & "'.")
         ElseIf TypeOf expression Is ParenthesisExpression Then
             Return Eval(DirectCast(expression, ParenthesisExpression).Expression, row)
         ElseIf TypeOf expression Is UnaryExpression AndAlso DirectCast(expression, UnaryExpression).UnaryExpressionType = UnaryExpressionType.Negative Then
