@@ -389,8 +389,9 @@ Module Program
     ''' string. Sections are searched in the order connectionStrings, appSettings,
     ''' applicationSettings. The first section holding any acceptable candidate wins, even when a
     ''' later section has a higher-scoring one. Within a section the highest score wins, and a tie
-    ''' keeps the earlier node because the comparison is strict. Returns a non-blank string or
-    ''' throws.
+    ''' keeps the earlier node because the comparison is strict. Returns a non-blank string, or
+    ''' blank when the file can't be read or holds no candidate, so that the caller goes on with
+    ''' the next source.
     ''' </summary>
     Private Function LoadConnectionStringFromExeConfig(configPath As String, databaseType As String) As String
 
@@ -425,8 +426,7 @@ Module Program
                     WriteLog("Rilevato configSource per connectionStrings. Lettura file esterno: " & externalConfigPath)
 
                     ' Raises instead of continuing, so no other section of the main file is
-                    ' searched in this case. The error reaches the caller through the rethrow
-                    ' below.
+                    ' searched in this case. The handler below logs the error and returns blank.
                     If Not File.Exists(externalConfigPath) Then
                         Throw New FileNotFoundException("Il file connectionStrings esterno non è stato trovato.", externalConfigPath)
                     End If
@@ -574,10 +574,10 @@ Module Program
             Throw New InvalidOperationException("Connection string non trovata nel file config: " & configPath)
 
         Catch ex As Exception
-            ' Logs only the message, then rethrows the same exception. Main's generic handler then
-            ' records the full trace.
+            ' Logs only the message and returns blank, so that the caller goes on with the next
+            ' source.
             WriteLog("Errore lettura connection string dal file config '" & configPath & "': " & ex.Message)
-            Throw
+            Return ""
         End Try
 
     End Function

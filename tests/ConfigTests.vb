@@ -45,6 +45,9 @@ Public Class ConfigTests
 
         Assert.Equal(1, run("<appSettings><add key=""Tema"" value=""Scuro"" /></appSettings>"))
         Assert.Contains("Connection string non trovata nel file config", u.Output)
+        ' A config without a candidate is only logged: the server arguments come next.
+        Assert.Equal(0, u.Run("--database=BM", "--config=" & Path.Combine(u.Folder, "app.config"), "--server=127.0.0.1," & Updater.Port,
+                              "--catalog=" & catalog, "--auth=sql", "--user=sa", "--password=x"))
 
         ' A missing file is logged and the server arguments are used.
         Assert.Equal(0, u.Run("--database=BM", "--config=" & Path.Combine(u.Folder, "manca.config"), "--server=127.0.0.1," & Updater.Port,
@@ -92,6 +95,11 @@ Public Class ConfigTests
         Assert.Equal(0, u.Run("--database=AM"))
         Assert.Contains("Tentativo lettura diretta ConfigDB", u.Output)
         Assert.Equal(3, Updater.Rows(catalog, "SELECT COUNT(*) FROM dbo.DbSchemaUpdates")(0)(0))
+        ' A type config whose configSource target is missing is logged, then ConfigDB is read.
+        u.Write("FidogestAutofficina.exe.Config", Config("<connectionStrings configSource=""ConfigDB\manca.config"" />"))
+        Assert.Equal(0, u.Run("--database=AM"))
+        Assert.Contains("Il file connectionStrings esterno non", u.Output)
+        Assert.Contains("Tentativo lettura diretta ConfigDB", u.Output)
 
         Assert.Equal(1, u.Run("--database=AM", "--config=" & Path.Combine(u.Folder, "manca.config")))
         Assert.DoesNotContain("ConfigDB", u.Output)
