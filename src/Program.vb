@@ -595,24 +595,24 @@ Module Program
         End If
 
         ' Rooted values are rejected outright instead of being checked against the folder.
-        If System.IO.Path.IsPathRooted(configSource) Then
+        If Path.IsPathRooted(configSource) Then
             Throw New InvalidOperationException("configSource deve contenere un percorso relativo: " & configSource)
         End If
 
-        Dim baseDirectory As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(mainConfigPath))
+        Dim baseDirectory As String = Path.GetDirectoryName(Path.GetFullPath(mainConfigPath))
 
         If String.IsNullOrWhiteSpace(baseDirectory) Then
             Throw New InvalidOperationException("Impossibile determinare la cartella del file config: " & mainConfigPath)
         End If
 
         ' GetFullPath collapses any .. segments, so the prefix test below sees the real target.
-        Dim resolvedPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(baseDirectory, configSource))
+        Dim resolvedPath As String = Path.GetFullPath(Path.Combine(baseDirectory, configSource))
 
         ' A trailing separator is forced so that a sibling folder with the same prefix fails the
         ' test: C:\App2\x.config does not start with C:\App\. The comparison ignores case.
         Dim normalizedBaseDirectory As String =
-            baseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar) &
-            CStr(System.IO.Path.DirectorySeparatorChar)
+            baseDirectory.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) &
+            Path.DirectorySeparatorChar
 
         If Not resolvedPath.StartsWith(normalizedBaseDirectory, StringComparison.OrdinalIgnoreCase) Then
             Throw New InvalidOperationException("Il percorso configSource esce dalla cartella del programma: " & configSource)
